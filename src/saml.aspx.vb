@@ -73,16 +73,14 @@ Public Class logins_saml_aspx
 
     <System.Diagnostics.DebuggerNonUserCode()>
     Private Function __BuildControl__control3() As System.Web.UI.HtmlControls.HtmlTitle
-        Dim title As New System.Web.UI.HtmlControls.HtmlTitle()
-        Return title
+        Return New System.Web.UI.HtmlControls.HtmlTitle()
     End Function
 
     <System.Diagnostics.DebuggerNonUserCode()>
     Private Function __BuildControl__control2() As System.Web.UI.HtmlControls.HtmlHead
         Dim head As New System.Web.UI.HtmlControls.HtmlHead("head")
-        Dim title As System.Web.UI.HtmlControls.HtmlTitle = __BuildControl__control3()
         Dim parser As System.Web.UI.IParserAccessor = head
-        parser.AddParsedSubObject(title)
+        parser.AddParsedSubObject(__BuildControl__control3())
         Return head
     End Function
 
@@ -101,15 +99,11 @@ Public Class logins_saml_aspx
     Private Sub __BuildControlTree(ByVal __ctrl As logins_saml_aspx)
         ' Culture is set before any control is built, so parsed content sees it.
         Me.InitializeCulture()
-        Dim head As System.Web.UI.HtmlControls.HtmlHead
-        Dim form As System.Web.UI.HtmlControls.HtmlForm
         Dim parser As System.Web.UI.IParserAccessor = __ctrl
         parser.AddParsedSubObject(New System.Web.UI.LiteralControl(vbCrLf & "<!DOCTYPE html>" & vbCrLf & vbCrLf & "<html xmlns=""http://www.w3.org/1999/xhtml"">" & vbCrLf))
-        head = __BuildControl__control2()
-        parser.AddParsedSubObject(head)
+        parser.AddParsedSubObject(__BuildControl__control2())
         parser.AddParsedSubObject(New System.Web.UI.LiteralControl(vbCrLf & "<body>" & vbCrLf & "    "))
-        form = __BuildControlform1()
-        parser.AddParsedSubObject(form)
+        parser.AddParsedSubObject(__BuildControlform1())
         parser.AddParsedSubObject(New System.Web.UI.LiteralControl(vbCrLf & "</body>" & vbCrLf))
         parser.AddParsedSubObject(New System.Web.UI.LiteralControl(vbCrLf & "</html>" & vbCrLf))
     End Sub
