@@ -72,15 +72,15 @@ Public Class logins_saml_aspx
     End Property
 
     <System.Diagnostics.DebuggerNonUserCode()>
-    Private Function __BuildControl__control3() As System.Web.UI.HtmlControls.HtmlTitle
+    Private Function __BuildControlTitle() As System.Web.UI.HtmlControls.HtmlTitle
         Return New System.Web.UI.HtmlControls.HtmlTitle()
     End Function
 
     <System.Diagnostics.DebuggerNonUserCode()>
-    Private Function __BuildControl__control2() As System.Web.UI.HtmlControls.HtmlHead
+    Private Function __BuildControlHead() As System.Web.UI.HtmlControls.HtmlHead
         Dim head As New System.Web.UI.HtmlControls.HtmlHead("head")
         Dim parser As System.Web.UI.IParserAccessor = head
-        parser.AddParsedSubObject(__BuildControl__control3())
+        parser.AddParsedSubObject(__BuildControlTitle())
         Return head
     End Function
 
@@ -101,7 +101,7 @@ Public Class logins_saml_aspx
         Me.InitializeCulture()
         Dim parser As System.Web.UI.IParserAccessor = __ctrl
         parser.AddParsedSubObject(New System.Web.UI.LiteralControl(vbCrLf & "<!DOCTYPE html>" & vbCrLf & vbCrLf & "<html xmlns=""http://www.w3.org/1999/xhtml"">" & vbCrLf))
-        parser.AddParsedSubObject(__BuildControl__control2())
+        parser.AddParsedSubObject(__BuildControlHead())
         parser.AddParsedSubObject(New System.Web.UI.LiteralControl(vbCrLf & "<body>" & vbCrLf & "    "))
         parser.AddParsedSubObject(__BuildControlform1())
         parser.AddParsedSubObject(New System.Web.UI.LiteralControl(vbCrLf & "</body>" & vbCrLf))
